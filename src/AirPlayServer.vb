@@ -52,8 +52,8 @@ Public Class AirPlayProcessor
         Dim rx As String = Nothing
 
         ns = New NetworkStream(Me.mSocket)
-        rdr = New StreamReader(ns, System.Text.Encoding.Default)
-        wtr = New StreamWriter(ns, System.Text.Encoding.Default)
+        rdr = New StreamReader(ns, System.Text.Encoding.GetEncoding("ISO-8859-1"))
+        wtr = New StreamWriter(ns, System.Text.Encoding.GetEncoding("ISO-8859-1"))
         Try
             wtr.AutoFlush = True
             While mQuitRequested = False
@@ -209,7 +209,7 @@ Public Class AirPlayProcessor
                 'F Content-Type: image/jpeg
                 'F X-Apple-AssetKey: B7CBA63A-14C2-4C53-8722-4FE26911EFA8
                 'F 
-                Dim buf() As Byte = System.Text.Encoding.Default.GetBytes(content)
+                Dim buf() As Byte = System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(content)
                 Dim ms As MemoryStream = New MemoryStream(buf)
                 Dim bm As System.Drawing.Bitmap = CType(System.Drawing.Image.FromStream(ms), System.Drawing.Bitmap)
                 ms.Close()
@@ -388,15 +388,12 @@ Public Class AirPlayServer
         If evnt Is Nothing Then Exit Sub
 
         Dim args(0) As Object
-        Dim fi As System.Reflection.FieldInfo _
-                = GetType([Delegate]).GetField( _
-                    "_target", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
 
         For Each d As LineEventHandler In evnt.GetInvocationList()
             Dim cnt As Control = Nothing
             Dim bvk As Boolean = False
             Try
-                cnt = CType(fi.GetValue(d), Control)
+                cnt = CType(d.Target, Control)
                 If cnt Is Nothing Then
                     bvk = False
                     Exit Try
@@ -422,15 +419,12 @@ Public Class AirPlayServer
         If evnt Is Nothing Then Exit Sub
 
         Dim args(0) As Object
-        Dim fi As System.Reflection.FieldInfo _
-                = GetType([Delegate]).GetField( _
-                    "_target", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
 
         For Each d As LineEventHandler In evnt.GetInvocationList()
             Dim cnt As Control = Nothing
             Dim bvk As Boolean = False
             Try
-                cnt = CType(fi.GetValue(d), Control)
+                cnt = CType(d.Target, Control)
                 If cnt Is Nothing Then
                     bvk = False
                     Exit Try
@@ -458,15 +452,12 @@ Public Class AirPlayServer
         If evnt Is Nothing Then Exit Sub
 
         Dim args(2) As Object
-        Dim fi As System.Reflection.FieldInfo _
-                = GetType([Delegate]).GetField( _
-                    "_target", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
 
         For Each d As CommandEventHandler In evnt.GetInvocationList()
             Dim cnt As Control = Nothing
             Dim bvk As Boolean = False
             Try
-                cnt = CType(fi.GetValue(d), Control)
+                cnt = CType(d.Target, Control)
                 If cnt Is Nothing Then
                     bvk = False
                     Exit Try
