@@ -1,0 +1,91 @@
+Public Class MenuTests
+
+    Private Shared ReadOnly PlayBody As Byte() = Text.Encoding.ASCII.GetBytes( _
+        "Content-Location: http://127.0.0.1/movie.mp4" & vbLf & "Start-Position: 0.0" & vbLf)
+
+    <Fact>
+    Public Sub AutoOptionsUnchecked_PlayOnlyRestoresAndStopLeavesTheWindow()
+        Using h As New FormHost(Of frmMain)
+            h.UI(AddressOf h.Form.AutoFullScreenToolStripMenuItem.PerformClick)
+            h.Send("POST /play", PlayBody)
+            h.Send("POST /stop")
+            Assert.True(h.WaitUntil(Function() h.Form.WindowState = FormWindowState.Minimized))
+            h.UI(AddressOf h.Form.AutoMinimizeToolStripMenuItem.PerformClick)
+
+            h.Send("POST /play", PlayBody)
+            Assert.True(h.WaitUntil(Function() h.Form.WindowState = FormWindowState.Normal))
+            h.Send("POST /stop")
+            Thread.Sleep(500)
+            Assert.Equal(FormWindowState.Normal, h.UI(Function() h.Form.WindowState))
+            Assert.True(h.UI(Function() h.Form.Width < Screen.PrimaryScreen.WorkingArea.Width), "maximized")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PreferWindowsMediaPlayer_GoesOnWithThePlayingMovieAndTakesLaterCommands()
+        Using h As New FormHost(Of frmMain)
+            h.Send("POST /play", PlayBody)
+            h.Send("POST /scrub?position=30")
+            h.UI(AddressOf h.Form.PreferToolStripMenuItem.PerformClick)
+
+            Assert.Null(h.UI(Function() h.Form.AxQTControl1))
+            Assert.False(h.UI(Function() h.Form.PreferToolStripMenuItem.Available))
+            Dim wmp As AxWMPLib.AxWindowsMediaPlayer = h.UI(Function() h.Form.AxWindowsMediaPlayer1)
+            Assert.Equal("http://127.0.0.1/movie.mp4", wmp.URL)
+            Assert.Equal(30.0, wmp.Ctlcontrols.currentPosition)
+            Assert.Equal(WMPLib.WMPPlayState.wmppsPlaying, wmp.playState)
+
+            h.Send("POST /rate?value=0.000000")
+            Assert.Equal(WMPLib.WMPPlayState.wmppsPaused, wmp.playState)
+            h.Send("POST /scrub?position=40")
+            Assert.Equal(40.0, wmp.Ctlcontrols.currentPosition)
+            Assert.Contains("position: 40.000000", h.Send("GET /scrub"))
+            h.Send("POST /stop")
+            Assert.Equal(WMPLib.WMPPlayState.wmppsStopped, wmp.playState)
+            Assert.Contains("rate: 0.000000", h.Send("GET /scrub"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PreferWindowsMediaPlayer_WithNothingPlaying_PlaysNothing()
+        Using h As New FormHost(Of frmMain)
+            h.UI(AddressOf h.Form.PreferToolStripMenuItem.PerformClick)
+            Assert.Null(h.UI(Function() h.Form.AxQTControl1))
+            Assert.Equal(String.Empty, h.UI(Function() h.Form.AxWindowsMediaPlayer1.URL))
+            Assert.NotEqual(WMPLib.WMPPlayState.wmppsPlaying, h.UI(Function() h.Form.AxWindowsMediaPlayer1.playState))
+        End Using
+    End Sub
+
+    ''' <summary>The control fills the panel's width or height, keeps the ratio and is centred.</summary>
+    Private Shared Sub AssertFittedAndCentred(ByVal c As Control, ByVal panel As Control, ByVal ratio As Double, ByVal ioff As Integer)
+        Assert.True(c.Width = panel.Width OrElse c.Height = panel.Height, "fills neither the width nor the height")
+        Assert.InRange((c.Width) / (c.Height - ioff), ratio * 0.98, ratio * 1.02)
+        Assert.InRange(c.Left, (panel.Width - c.Width) \ 2 - 1, (panel.Width - c.Width) \ 2 + 1)
+        Assert.InRange(c.Top, (panel.Height - c.Height) \ 2 - 1, (panel.Height - c.Height) \ 2 + 1)
+    End Sub
+
+    <Fact>
+    Public Sub Resizing_KeepsTheMovieAndThePictureFittedAndCentred()
+        Dim jpeg As New IO.MemoryStream
+        Using bm As New Bitmap(300, 100)
+            bm.Save(jpeg, Imaging.ImageFormat.Jpeg)
+        End Using
+        Using h As New FormHost(Of frmMain)
+            h.UI(AddressOf h.Form.AutoFullScreenToolStripMenuItem.PerformClick)
+            h.Send("POST /play", PlayBody)
+            For Each size As Size In {New Size(900, 300), New Size(400, 600)}
+                h.UI(Sub() h.Form.ClientSize = size)
+                Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size))
+                h.UI(Sub() AssertFittedAndCentred(h.Form.AxQTControl1, h.Form.Panel2, 1280 / 720, 16))
+            Next
+
+            h.Send("PUT /photo", jpeg.ToArray)
+            For Each size As Size In {New Size(900, 300), New Size(400, 600)}
+                h.UI(Sub() h.Form.ClientSize = size)
+                Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size))
+                h.UI(Sub() AssertFittedAndCentred(h.Form.PictureBox1, h.Form.Panel2, 3.0, 0))
+            Next
+        End Using
+    End Sub
+
+End Class
