@@ -1,18 +1,15 @@
 Public Class MenuTests
 
-    Private Shared ReadOnly PlayBody As Byte() = Text.Encoding.ASCII.GetBytes( _
-        "Content-Location: http://127.0.0.1/movie.mp4" & vbLf & "Start-Position: 0.0" & vbLf)
-
     <Fact>
     Public Sub AutoOptionsUnchecked_PlayOnlyRestoresAndStopLeavesTheWindow()
         Using h As New FormHost(Of frmMain)
             h.UI(AddressOf h.Form.AutoFullScreenToolStripMenuItem.PerformClick)
-            h.Send("POST /play", PlayBody)
+            h.Send("POST /play", ProtocolTests.PlayBody)
             h.Send("POST /stop")
             Assert.True(h.WaitUntil(Function() h.Form.WindowState = FormWindowState.Minimized))
             h.UI(AddressOf h.Form.AutoMinimizeToolStripMenuItem.PerformClick)
 
-            h.Send("POST /play", PlayBody)
+            h.Send("POST /play", ProtocolTests.PlayBody)
             Assert.True(h.WaitUntil(Function() h.Form.WindowState = FormWindowState.Normal))
             h.Send("POST /stop")
             Thread.Sleep(500)
@@ -24,7 +21,7 @@ Public Class MenuTests
     <Fact>
     Public Sub PreferWindowsMediaPlayer_GoesOnWithThePlayingMovieAndTakesLaterCommands()
         Using h As New FormHost(Of frmMain)
-            h.Send("POST /play", PlayBody)
+            h.Send("POST /play", ProtocolTests.PlayBody)
             h.Send("POST /scrub?position=30")
             h.UI(AddressOf h.Form.PreferToolStripMenuItem.PerformClick)
 
@@ -66,20 +63,16 @@ Public Class MenuTests
 
     <Fact>
     Public Sub Resizing_KeepsTheMovieAndThePictureFittedAndCentred()
-        Dim jpeg As New IO.MemoryStream
-        Using bm As New Bitmap(300, 100)
-            bm.Save(jpeg, Imaging.ImageFormat.Jpeg)
-        End Using
         Using h As New FormHost(Of frmMain)
             h.UI(AddressOf h.Form.AutoFullScreenToolStripMenuItem.PerformClick)
-            h.Send("POST /play", PlayBody)
+            h.Send("POST /play", ProtocolTests.PlayBody)
             For Each size As Size In {New Size(900, 300), New Size(400, 600)}
                 h.UI(Sub() h.Form.ClientSize = size)
                 Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size))
                 h.UI(Sub() AssertFittedAndCentred(h.Form.AxQTControl1, h.Form.Panel2, 1280 / 720, 16))
             Next
 
-            h.Send("PUT /photo", jpeg.ToArray)
+            h.Send("PUT /photo", ProtocolTests.Jpeg(300, 100))
             For Each size As Size In {New Size(900, 300), New Size(400, 600)}
                 h.UI(Sub() h.Form.ClientSize = size)
                 Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size))

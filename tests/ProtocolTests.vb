@@ -1,7 +1,21 @@
 Public Class ProtocolTests
 
-    Private Shared ReadOnly PlayBody As Byte() = Text.Encoding.ASCII.GetBytes( _
+    Friend Shared ReadOnly PlayBody As Byte() = Text.Encoding.ASCII.GetBytes( _
         "Content-Location: http://127.0.0.1/movie.mp4" & vbLf & "Start-Position: 0.25" & vbLf)
+
+    ''' <summary>A JPEG whose red grows to the right and green downwards.</summary>
+    Friend Shared Function Jpeg(ByVal width As Integer, ByVal height As Integer) As Byte()
+        Dim ms As New IO.MemoryStream
+        Using bm As New Bitmap(width, height)
+            For x As Integer = 0 To width - 1
+                For y As Integer = 0 To height - 1
+                    bm.SetPixel(x, y, Color.FromArgb(x * 255 \ width, y * 255 \ height, 200))
+                Next
+            Next
+            bm.Save(ms, Imaging.ImageFormat.Jpeg)
+        End Using
+        Return ms.ToArray
+    End Function
 
     Private Shared Function Movie(ByVal h As FormHost(Of frmMain)) As QTOControlLib.QTMovie
         Return h.UI(Function() h.Form.AxQTControl1.Movie)
@@ -81,24 +95,15 @@ Public Class ProtocolTests
 
     <Fact>
     Public Sub Photo_IsShownUntilTheNextOtherCommand()
-        Dim jpeg As New IO.MemoryStream
-        Using bm As New Bitmap(64, 48)
-            For x As Integer = 0 To 63
-                For y As Integer = 0 To 47
-                    bm.SetPixel(x, y, Color.FromArgb(x * 4, y * 5, 200))
-                Next
-            Next
-            bm.Save(jpeg, Imaging.ImageFormat.Jpeg)
-        End Using
         Using h As New FormHost(Of frmMain)
-            h.Send("PUT /photo", jpeg.ToArray)
+            h.Send("PUT /photo", Jpeg(64, 48))
             Assert.Equal("showing slideshow", h.UI(Function() h.Form.tslStatus.Text))
             Assert.True(h.UI(Function() h.Form.PictureBox1.Visible))
             Assert.False(h.UI(Function() h.Form.AxQTControl1.Visible))
             Assert.Equal(New Size(64, 48), h.UI(Function() h.Form.PictureBox1.Image.Size))
             Dim pixel As Color = h.UI(Function() CType(h.Form.PictureBox1.Image, Bitmap).GetPixel(60, 40))
             Assert.InRange(pixel.R, 220, 255)
-            Assert.InRange(pixel.G, 180, 220)
+            Assert.InRange(pixel.G, 190, 235)
 
             h.Send("POST /volume?volume=0.5")
             Assert.False(h.UI(Function() h.Form.PictureBox1.Visible))
