@@ -43,7 +43,11 @@ Public Class StartTests
     Public Sub About_ShowsThePortOfItsOwnServer()
         Using first As New FormHost(Of frmMain), second As New FormHost(Of frmMain)
             Assert.NotEqual(first.Port, second.Port)
-            second.Form.BeginInvoke(New Action(AddressOf second.Form.AboutToolStripMenuItem.PerformClick))
+            Dim closed As New ManualResetEvent(False)
+            second.Form.BeginInvoke(New Action(Sub()
+                                                   second.Form.AboutToolStripMenuItem.PerformClick()
+                                                   closed.Set()
+                                               End Sub))
             Dim about As AboutBox1 = Nothing
             Assert.True(second.WaitUntil(Function()
                                              about = Application.OpenForms.OfType(Of AboutBox1).FirstOrDefault
@@ -51,7 +55,7 @@ Public Class StartTests
                                          End Function))
             Assert.Contains("port " & second.Port, second.UI(Function() about.LabelPort.Text))
             second.UI(AddressOf about.OKButton.PerformClick)
-            Assert.True(second.WaitUntil(Function() Not about.Visible))
+            Assert.True(closed.WaitOne(5000), "OK did not close the about box")
         End Using
     End Sub
 
