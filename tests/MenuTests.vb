@@ -53,12 +53,23 @@ Public Class MenuTests
         End Using
     End Sub
 
-    ''' <summary>The control fills the panel's width or height, keeps the ratio and is centred.</summary>
-    Private Shared Sub AssertFittedAndCentred(ByVal c As Control, ByVal panel As Control, ByVal ratio As Double, ByVal ioff As Integer)
-        Assert.True(c.Width = panel.Width OrElse c.Height = panel.Height, "fills neither the width nor the height")
-        Assert.InRange((c.Width) / (c.Height - ioff), ratio * 0.98, ratio * 1.02)
-        Assert.InRange(c.Left, (panel.Width - c.Width) \ 2 - 1, (panel.Width - c.Width) \ 2 + 1)
-        Assert.InRange(c.Top, (panel.Height - c.Height) \ 2 - 1, (panel.Height - c.Height) \ 2 + 1)
+    ''' <summary>
+    ''' Gives the window a wide and then a tall client area; each time the control must fill the
+    ''' panel's width or height, keep its ratio and be centred.
+    ''' </summary>
+    Private Shared Sub AssertStaysFittedAndCentred(ByVal h As FormHost(Of frmMain), ByVal control As Func(Of Control), ByVal ratio As Double, ByVal ioff As Integer)
+        For Each size As Size In {New Size(900, 300), New Size(400, 600)}
+            h.UI(Sub() h.Form.ClientSize = size)
+            Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size))
+            h.UI(Sub()
+                     Dim c As Control = control()
+                     Dim panel As Control = h.Form.Panel2
+                     Assert.True(c.Width = panel.Width OrElse c.Height = panel.Height, "fills neither the width nor the height")
+                     Assert.InRange((c.Width) / (c.Height - ioff), ratio * 0.98, ratio * 1.02)
+                     Assert.InRange(c.Left, (panel.Width - c.Width) \ 2 - 1, (panel.Width - c.Width) \ 2 + 1)
+                     Assert.InRange(c.Top, (panel.Height - c.Height) \ 2 - 1, (panel.Height - c.Height) \ 2 + 1)
+                 End Sub)
+        Next
     End Sub
 
     <Fact>
@@ -66,18 +77,10 @@ Public Class MenuTests
         Using h As New FormHost(Of frmMain)
             h.UI(AddressOf h.Form.AutoFullScreenToolStripMenuItem.PerformClick)
             h.Send("POST /play", ProtocolTests.PlayBody)
-            For Each size As Size In {New Size(900, 300), New Size(400, 600)}
-                h.UI(Sub() h.Form.ClientSize = size)
-                Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size))
-                h.UI(Sub() AssertFittedAndCentred(h.Form.AxQTControl1, h.Form.Panel2, 1280 / 720, 16))
-            Next
+            AssertStaysFittedAndCentred(h, Function() h.Form.AxQTControl1, 1280 / 720, 16)
 
             h.Send("PUT /photo", ProtocolTests.Jpeg(300, 100))
-            For Each size As Size In {New Size(900, 300), New Size(400, 600)}
-                h.UI(Sub() h.Form.ClientSize = size)
-                Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size))
-                h.UI(Sub() AssertFittedAndCentred(h.Form.PictureBox1, h.Form.Panel2, 3.0, 0))
-            Next
+            AssertStaysFittedAndCentred(h, Function() h.Form.PictureBox1, 3.0, 0)
         End Using
     End Sub
 
