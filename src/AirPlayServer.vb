@@ -211,7 +211,7 @@ Public Class AirPlayProcessor
                 'F 
                 Dim buf() As Byte = System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(content)
                 Dim ms As MemoryStream = New MemoryStream(buf)
-                Dim bm As System.Drawing.Bitmap = CType(System.Drawing.Image.FromStream(ms), System.Drawing.Bitmap)
+                Dim bm As System.Drawing.Bitmap = New System.Drawing.Bitmap(System.Drawing.Image.FromStream(ms))
                 ms.Close()
                 buf = Nothing
                 RaiseEvent Command(CommandTypes.cmPicture, Me.toArr(bm), Nothing)
@@ -405,7 +405,7 @@ Public Class AirPlayServer
             If bvk = True And Not cnt Is Nothing Then
                 'part of a form
                 args(0) = line
-                cnt.Invoke(GotLineEvent, args)
+                cnt.Invoke(d, args)
             Else
                 'part of a service
                 d(line)
@@ -436,7 +436,7 @@ Public Class AirPlayServer
             If bvk = True And Not cnt Is Nothing Then
                 'part of a form
                 args(0) = line
-                cnt.Invoke(SentLineEvent, args)
+                cnt.Invoke(d, args)
             Else
                 'part of a service
                 d(line)
@@ -471,7 +471,8 @@ Public Class AirPlayServer
                 args(0) = cmdType
                 args(1) = inArgs
                 args(2) = retArgs
-                cnt.Invoke(CommandEvent, args)
+                cnt.Invoke(d, args)
+                retArgs = args(2)
             Else
                 'part of a service
                 d(cmdType, inArgs, retArgs)
@@ -502,10 +503,12 @@ Public Class AirPlayServer
     Public ReadOnly Property RemoteIPAddress() As IPAddress
         Get
             Dim dblrt As IPAddress = Nothing
-            If mProcCache.Count = 0 Then
-            Else
-                dblrt = mProcCache(mProcCache.Count - 1).RemoteIPAddress
-            End If
+            SyncLock mProcCache
+                If mProcCache.Count = 0 Then
+                Else
+                    dblrt = mProcCache(mProcCache.Count - 1).RemoteIPAddress
+                End If
+            End SyncLock
             Return dblrt
         End Get
     End Property
@@ -515,14 +518,16 @@ Public Class AirPlayServer
             Dim li As New List(Of AirPlayProcessor)
             While (True)
                 li.Clear()
-                For Each x As AirPlayProcessor In mProcCache
-                    If x.HasFinished Then
-                        li.Add(x)
-                    End If
-                Next
-                For Each x As AirPlayProcessor In li
-                    mProcCache.Remove(x)
-                Next
+                SyncLock mProcCache
+                    For Each x As AirPlayProcessor In mProcCache
+                        If x.HasFinished Then
+                            li.Add(x)
+                        End If
+                    Next
+                    For Each x As AirPlayProcessor In li
+                        mProcCache.Remove(x)
+                    Next
+                End SyncLock
                 Thread.Sleep(250)
             End While
         Catch ex As Exception
@@ -543,7 +548,9 @@ Public Class AirPlayServer
                     ' a new connection is fed by the socket listener
                     ' create a new processor to handle it
                     Dim p As AirPlayProcessor = New AirPlayProcessor(soc)
-                    Me.mProcCache.Add(p)
+                    SyncLock mProcCache
+                        Me.mProcCache.Add(p)
+                    End SyncLock
                     AddHandler p.GotLine, AddressOf airproc_GotLine
                     AddHandler p.SentLine, AddressOf airproc_SentLine
                     AddHandler p.Command, AddressOf airproc_Command

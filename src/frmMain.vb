@@ -8,8 +8,9 @@ Public Class frmMain
         WindowsMediaPlayer
     End Enum
     ''' <summary>
-    ''' Selects which ActiveX control every playback command goes to. It stays None only while
-    ''' loading, until either QuickTime or the Windows Media Player fallback has been created.
+    ''' Selects which ActiveX control every playback command goes to. It is None while loading,
+    ''' until either QuickTime or the Windows Media Player fallback has been created, and while
+    ''' Prefer Windows Media Player replaces one with the other.
     ''' </summary>
     Dim mPlayerMode As PlayerMode = PlayerMode.None
 
@@ -26,7 +27,7 @@ Public Class frmMain
 
     ''' <summary>
     ''' Last playback state in seconds, returned for cmGetScrub. mLastPosition is also set by
-    ''' cmSetScrub, and resuming or switching players seeks back to it.
+    ''' cmPlay and cmSetScrub, and resuming or switching players seeks back to it.
     ''' </summary>
     Dim mLastDuration As Double
     Dim mLastPosition As Double
@@ -248,22 +249,31 @@ Public Class frmMain
                         If url <> AxQTControl1.URL Then
                             AxQTControl1.URL = String.Empty
                             AxQTControl1.URL = url
-                            ' Waits until QuickTime has created the movie. DoEvents keeps the
-                            ' message queue running meanwhile, so timer ticks and other UI events
-                            ' can run inside this handler.
-                            Do While AxQTControl1.Movie Is Nothing
+                            ' Waits until QuickTime has created the movie, for ten seconds at
+                            ' most. DoEvents keeps the message queue running meanwhile, so timer
+                            ' ticks and other UI events can run inside this handler.
+                            Dim loading As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew
+                            Do While AxQTControl1.Movie Is Nothing AndAlso loading.ElapsedMilliseconds < 10000
                                 Thread.Sleep(50)
                                 Application.DoEvents()
                             Loop
                         End If
+                        If AxQTControl1.Movie Is Nothing Then
+                            tslStatus.Text = "cannot load movie"
+                            Return
+                        End If
                         RedoLayout()
 
+                        ' Start-Position is a fraction of the movie's length.
+                        mLastPosition = position * AxQTControl1.Movie.Duration / AxQTControl1.Movie.TimeScale
+                        ScrubTo(mLastPosition)
                         AxQTControl1.Movie.Play()
                     Case PlayerMode.WindowsMediaPlayer
                         AxWindowsMediaPlayer1.URL = url
                         AxWindowsMediaPlayer1.stretchToFit = True
 
-                        ' Windows Media Player resumes at the last known position, not at args(1).
+                        ' Start-Position is a fraction of the medium's length.
+                        mLastPosition = position * AxWindowsMediaPlayer1.currentMedia.duration
                         AxWindowsMediaPlayer1.Ctlcontrols.currentPosition = mLastPosition
                 End Select
                 restoreWindow()
@@ -282,13 +292,13 @@ Public Class frmMain
                 minimizeWindow()
 
             ' Fills ret(0..2) with duration, position and rate. While QuickTime is paused or
-            ' Windows Media Player is stopped, the previously cached duration and position are
-            ' returned.
+            ' Windows Media Player is stopped, or before either has a movie, the previously cached
+            ' duration and position are returned.
             Case AirPlayProcessor.CommandTypes.cmGetScrub
 
                 Select Case mPlayerMode
                     Case PlayerMode.QuickTime
-                        If AxQTControl1.Movie.Rate() = 0 Then
+                        If AxQTControl1.Movie Is Nothing OrElse AxQTControl1.Movie.Rate() = 0 Then
                             Exit Select
                         End If
                         ' For example, a Duration of 36000 at a TimeScale of 600 gives 60 seconds.
@@ -297,7 +307,7 @@ Public Class frmMain
                         mLastRate = AxQTControl1.Movie.Rate
 
                     Case PlayerMode.WindowsMediaPlayer
-                        If AxWindowsMediaPlayer1.playState = WMPLib.WMPPlayState.wmppsStopped Then
+                        If AxWindowsMediaPlayer1.playState = WMPLib.WMPPlayState.wmppsStopped OrElse AxWindowsMediaPlayer1.currentMedia Is Nothing Then
                             mLastRate = 0
 
                         Else
@@ -333,7 +343,9 @@ Public Class frmMain
 
                     Select Case mPlayerMode
                         Case PlayerMode.QuickTime
-                            AxQTControl1.Movie.Play()
+                            If Not AxQTControl1.Movie Is Nothing Then
+                                AxQTControl1.Movie.Play()
+                            End If
                         Case PlayerMode.WindowsMediaPlayer
                             AxWindowsMediaPlayer1.Ctlcontrols.play()
                     End Select
@@ -344,7 +356,9 @@ Public Class frmMain
                     tslStatus.Text = "paused playing"
                     Select Case mPlayerMode
                         Case PlayerMode.QuickTime
-                            AxQTControl1.Movie.Pause()
+                            If Not AxQTControl1.Movie Is Nothing Then
+                                AxQTControl1.Movie.Pause()
+                            End If
                         Case PlayerMode.WindowsMediaPlayer
                             AxWindowsMediaPlayer1.Ctlcontrols.pause()
                     End Select
@@ -530,11 +544,12 @@ Public Class frmMain
 
                 ' Clearing the URL and removing the control comes before disposal, and the field
                 ' is set to Nothing. That lets RedoLayout and this menu item skip QuickTime
-                ' afterwards.
+                ' afterwards, and commands skip both players until AddWMP sets the mode.
                 AxQTControl1.URL = String.Empty
                 Panel2.Controls.Remove(AxQTControl1)
                 AxQTControl1.Dispose()
                 AxQTControl1 = Nothing
+                mPlayerMode = PlayerMode.None
 
                 AddWMP()
 

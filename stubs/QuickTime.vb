@@ -1,5 +1,6 @@
 ' Stand-in for the QuickTime ActiveX control, which can't be had here. Nothing is decoded: the
-' movie keeps what the calls set, and its length and natural size are fixed placeholders.
+' movie keeps what the calls set, and its length and natural size are fixed placeholders. A URL
+' that is not absolute opens no movie.
 Namespace QTOControlLib
 
     Public Enum QTSizingModeEnum
@@ -45,14 +46,14 @@ Namespace AxQTOControlLib
 
         Public Sizing As QTOControlLib.QTSizingModeEnum
 
-        ''' <summary>A non-empty URL opens a movie at once; an empty one closes it.</summary>
+        ''' <summary>An absolute URL opens a movie at once; any other closes it.</summary>
         Public Property URL() As String
             Get
                 Return mURL
             End Get
             Set(ByVal value As String)
                 mURL = value
-                If String.IsNullOrEmpty(value) Then
+                If Not Uri.IsWellFormedUriString(value, UriKind.Absolute) Then
                     mMovie = Nothing
                 Else
                     mMovie = New QTOControlLib.QTMovie

@@ -62,7 +62,7 @@ Public Class FormHost(Of T As {Form, New})
 
     Public Shared Function Exchange(ByVal client As TcpClient, ByVal requestLine As String, Optional ByVal body As Byte() = Nothing) As List(Of String)
         Dim latin1 As Text.Encoding = Text.Encoding.GetEncoding("ISO-8859-1")
-        client.ReceiveTimeout = 10000
+        client.ReceiveTimeout = 20000
         Dim ns As NetworkStream = client.GetStream
         Dim head As String = requestLine & " HTTP/1.1" & vbCrLf & "User-Agent: MediaControl/1.0" & vbCrLf
         If body IsNot Nothing Then head &= "Content-Length: " & body.Length & vbCrLf

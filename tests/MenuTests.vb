@@ -40,6 +40,9 @@ Public Class MenuTests
             h.Send("POST /stop")
             Assert.Equal(WMPLib.WMPPlayState.wmppsStopped, wmp.playState)
             Assert.Contains("rate: 0.000000", h.Send("GET /scrub"))
+
+            h.Send("POST /play", ProtocolTests.PlayBody)
+            Assert.Equal(0.25 * 60, wmp.Ctlcontrols.currentPosition)
         End Using
     End Sub
 

@@ -34,11 +34,15 @@ Public Class ProtocolTests
     End Sub
 
     <Fact>
-    Public Sub Play_LoadsTheUrlPlaysAndMaximizes()
+    Public Sub Play_LoadsTheUrlPlaysFromTheStartPositionAndMaximizes_OrGivesUpOnAUrlItCannotLoad()
         Using h As New FormHost(Of frmMain)
+            h.Send("POST /play", Text.Encoding.ASCII.GetBytes("Content-Location: movie.mp4" & vbLf & "Start-Position: 0" & vbLf))
+            Assert.Equal("cannot load movie", h.UI(Function() h.Form.tslStatus.Text))
+
             Assert.Equal("HTTP/1.1 200 OK", h.Send("POST /play", PlayBody)(0))
             Assert.Equal("http://127.0.0.1/movie.mp4", h.UI(Function() h.Form.AxQTControl1.URL))
             Assert.Equal(1, Movie(h).Rate)
+            Assert.Equal(CInt(0.25 * 36000), Movie(h).Time)
             Assert.Equal("started playing", h.UI(Function() h.Form.tslStatus.Text))
             ' Mono reads a maximized window's state back as Normal, so the size tells.
             Assert.True(h.WaitUntil(Function() h.Form.Width >= Screen.PrimaryScreen.WorkingArea.Width))
@@ -48,6 +52,7 @@ Public Class ProtocolTests
     <Fact>
     Public Sub Scrub_SeeksAndGetScrubReportsThePlayer_OrTheCacheWhilePaused()
         Using h As New FormHost(Of frmMain)
+            Assert.Contains("rate: 0.000000", h.Send("GET /scrub"))
             h.Send("POST /play", PlayBody)
             h.Send("POST /scrub?position=75.5")
             Assert.Equal("scrubbing to location 01:15", h.UI(Function() h.Form.tslStatus.Text))

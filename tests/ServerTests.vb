@@ -45,6 +45,16 @@ Public Class ServerTests
             Dim threads As List(Of Integer) = h.UI(Function() h.Form.EventThreads.ToList)
             Assert.True(threads.Count >= 5, "got " & threads.Count & " events")
             Assert.All(threads, Sub(t) Assert.Equal(formThread, t))
+
+            ' Finished processors are still dropped after clients connect while the list is walked.
+            Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew
+            Tasks.Parallel.For(0, 4, Sub(k)
+                                         Do While sw.ElapsedMilliseconds < 1500
+                                             Using c As New TcpClient("127.0.0.1", h.Port)
+                                             End Using
+                                         Loop
+                                     End Sub)
+            Assert.True(h.WaitUntil(Function() h.Form.Server.ActiveProcessors = 0), h.Form.Server.ActiveProcessors & " processors left")
         End Using
     End Sub
 
