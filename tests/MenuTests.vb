@@ -63,11 +63,12 @@ Public Class MenuTests
     Private Shared Sub AssertStaysFittedAndCentred(ByVal h As FormHost(Of frmMain), ByVal control As Func(Of Control), ByVal ratio As Double, ByVal ioff As Integer)
         For Each size As Size In {New Size(900, 300), New Size(400, 600)}
             h.UI(Sub() h.Form.ClientSize = size)
-            Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size))
+            ' The window manager's resize can come in after the size is set: wait for the layout.
+            Assert.True(h.WaitUntil(Function() h.Form.ClientSize = size AndAlso
+                                        (control().Width = h.Form.Panel2.Width OrElse control().Height = h.Form.Panel2.Height)), "fills neither the width nor the height")
             h.UI(Sub()
                      Dim c As Control = control()
                      Dim panel As Control = h.Form.Panel2
-                     Assert.True(c.Width = panel.Width OrElse c.Height = panel.Height, "fills neither the width nor the height")
                      Assert.InRange((c.Width) / (c.Height - ioff), ratio * 0.98, ratio * 1.02)
                      Assert.InRange(c.Left, (panel.Width - c.Width) \ 2 - 1, (panel.Width - c.Width) \ 2 + 1)
                      Assert.InRange(c.Top, (panel.Height - c.Height) \ 2 - 1, (panel.Height - c.Height) \ 2 + 1)

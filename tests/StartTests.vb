@@ -1,13 +1,18 @@
 Public Class StartTests
 
-    <Fact>
-    Public Sub Start_MovesPastATakenPortRegistersItWithBonjourAndIsReady()
-        ' Port 7000 is taken, by this listener or by whatever already holds it.
+    ''' <summary>Takes port 7000, unless something else holds it already.</summary>
+    Private Shared Function Take7000() As TcpListener
         Dim holder As New TcpListener(IPAddress.Any, 7000)
         Try
             holder.Start()
         Catch ex As SocketException
         End Try
+        Return holder
+    End Function
+
+    <Fact>
+    Public Sub Start_MovesPastATakenPortRegistersItWithBonjourAndIsReady()
+        Dim holder As TcpListener = Take7000()
         Try
             Using h As New FormHost(Of frmMain)
                 Assert.Equal("Ready.", h.UI(Function() h.Form.tslStatus.Text))
@@ -41,22 +46,29 @@ Public Class StartTests
 
     <Fact>
     Public Sub About_ShowsThePortOfItsOwnServer()
-        Using first As New FormHost(Of frmMain), second As New FormHost(Of frmMain)
-            Assert.NotEqual(first.Port, second.Port)
-            Dim closed As New ManualResetEvent(False)
-            second.Form.BeginInvoke(New Action(Sub()
-                                                   second.Form.AboutToolStripMenuItem.PerformClick()
-                                                   closed.Set()
-                                               End Sub))
-            Dim about As AboutBox1 = Nothing
-            Assert.True(second.WaitUntil(Function()
-                                             about = Application.OpenForms.OfType(Of AboutBox1).FirstOrDefault
-                                             Return about IsNot Nothing AndAlso about.Visible
-                                         End Function))
-            Assert.Contains("port " & second.Port, second.UI(Function() about.LabelPort.Text))
-            second.UI(AddressOf about.OKButton.PerformClick)
-            Assert.True(closed.WaitOne(5000), "OK did not close the about box")
-        End Using
+        ' With 7000 taken the server moves on, and the about box must say where. One form only:
+        ' two forms painting on two threads at once crash Mono's drawing.
+        Dim holder As TcpListener = Take7000()
+        Try
+            Using h As New FormHost(Of frmMain)
+                Assert.NotEqual(7000, h.Port)
+                Dim closed As New ManualResetEvent(False)
+                h.Form.BeginInvoke(New Action(Sub()
+                                                  h.Form.AboutToolStripMenuItem.PerformClick()
+                                                  closed.Set()
+                                              End Sub))
+                Dim about As AboutBox1 = Nothing
+                Assert.True(h.WaitUntil(Function()
+                                            about = Application.OpenForms.OfType(Of AboutBox1).FirstOrDefault
+                                            Return about IsNot Nothing AndAlso about.Visible
+                                        End Function))
+                Assert.Contains("port " & h.Port, h.UI(Function() about.LabelPort.Text))
+                h.UI(AddressOf about.OKButton.PerformClick)
+                Assert.True(closed.WaitOne(5000), "OK did not close the about box")
+            End Using
+        Finally
+            holder.Stop()
+        End Try
     End Sub
 
     <Fact>
