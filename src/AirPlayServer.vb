@@ -38,18 +38,17 @@ Public Class AirPlayProcessor
 
         Dim l As New List(Of String)
         Dim s As String
-        Dim content As String = String.Empty
 
         Dim ns As NetworkStream = Nothing
         Dim rdr As StreamReader = Nothing
         Dim wtr As StreamWriter = Nothing
 
-        Dim im As String = String.Empty
+        Dim retContent As String = String.Empty
         Dim srvDelay As Integer = 0
         Dim retLines As List(Of String)
 
         Dim contentLen As Integer = 0
-        Dim rx As String = Nothing
+        Dim content As String = Nothing
 
         ns = New NetworkStream(Me.mSocket)
         rdr = New StreamReader(ns, System.Text.Encoding.GetEncoding("ISO-8859-1"))
@@ -59,7 +58,7 @@ Public Class AirPlayProcessor
             While mQuitRequested = False
                 l.Clear()
                 contentLen = 0
-                rx = Nothing
+                content = Nothing
                 Do
                     s = rdr.ReadLine 'blocking!!!
                     If s Is Nothing Then
@@ -95,10 +94,10 @@ Public Class AirPlayProcessor
                             sbContent.Append(cbuf, 0, n)
                             remaining -= n
                         End While
-                        rx = sbContent.ToString()
+                        content = sbContent.ToString()
                     End If
                     LogIt(l, "CLIENT")
-                    retLines = Me.EvaluateCommand(l, rx, im, srvDelay)
+                    retLines = Me.EvaluateCommand(l, content, retContent, srvDelay)
                     If retLines.Count > 0 Then
                         For Each s1 As String In retLines
                             wtr.WriteLine(s1)
@@ -107,12 +106,12 @@ Public Class AirPlayProcessor
                         wtr.WriteLine(String.Empty)
                         RaiseEvent SentLine(String.Empty)
                         LogIt(retLines, "SERVER")
-                        If String.IsNullOrEmpty(im) = False Then
+                        If String.IsNullOrEmpty(retContent) = False Then
                             If srvDelay > 0 Then
                                 Thread.Sleep(srvDelay)
                             End If
-                            wtr.WriteLine(im)
-                            RaiseEvent SentLine(im)
+                            wtr.WriteLine(retContent)
+                            RaiseEvent SentLine(retContent)
                         End If
                     End If
                 Else
@@ -144,8 +143,8 @@ Public Class AirPlayProcessor
                                      ByRef retContent As String, _
                                      ByRef srvDelay As Integer) As List(Of String)
         Dim l As New List(Of String)
-        Dim pi As Integer = 200
-        Dim pd As String = "OK"
+        Dim statusCode As Integer = 200
+        Dim statusText As String = "OK"
 
         retContent = String.Empty
         srvDelay = 0
@@ -154,8 +153,8 @@ Public Class AirPlayProcessor
             Dim hdr As String = clientMessage(0).ToLower
 
             If hdr.StartsWith("post /reverse") Then
-                pi = 101
-                pd = "Switching Protocols"
+                statusCode = 101
+                statusText = "Switching Protocols"
                 l.Add("Upgrade: PTTH/1.0")
                 l.Add("Connection: Upgrade")
 
@@ -169,19 +168,19 @@ Public Class AirPlayProcessor
                                     Me.toArr(strLoc, dblStart), _
                                     Nothing)
 
-                pi = 200
-                pd = "OK"
+                statusCode = 200
+                statusText = "OK"
 
             ElseIf hdr.StartsWith("post /scrub") Then
-                pi = 200
-                pd = "OK"
+                statusCode = 200
+                statusText = "OK"
                 Dim newPos As Double = Val(hdr.Substring(21, 8))
                 RaiseEvent Command(CommandTypes.cmSetScrub, _
                                     Me.toArr(newPos), _
                                     Nothing)
             ElseIf hdr.StartsWith("get /scrub") Then
-                pi = 200
-                pd = "OK"
+                statusCode = 200
+                statusText = "OK"
                 Dim dblRet(2) As Object
                 RaiseEvent Command(CommandTypes.cmGetScrub, Me.toArr(), dblRet)
                 Dim dur As Double = CDbl(dblRet(0))
@@ -192,13 +191,13 @@ Public Class AirPlayProcessor
                             "rate: " & rate.ToString("0.000000").Replace(",", ".")
                 srvDelay = 75
             ElseIf hdr.StartsWith("post /rate") Then
-                pi = 200
-                pd = "OK"
+                statusCode = 200
+                statusText = "OK"
                 Dim newRate As Double = Val(hdr.Substring(17, 8))
                 RaiseEvent Command(CommandTypes.cmRate, Me.toArr(newRate), Nothing)
             ElseIf hdr.StartsWith("post /stop") Then
-                pi = 200
-                pd = "OK"
+                statusCode = 200
+                statusText = "OK"
                 RaiseEvent Command(CommandTypes.cmStop, Me.toArr(), Nothing)
             ElseIf hdr.StartsWith("put /photo") Then
                 'EXAMPLE 10v
@@ -216,8 +215,8 @@ Public Class AirPlayProcessor
                 buf = Nothing
                 RaiseEvent Command(CommandTypes.cmPicture, Me.toArr(bm), Nothing)
             ElseIf hdr.StartsWith("post /volume") Then
-                pi = 200
-                pd = "OK"
+                statusCode = 200
+                statusText = "OK"
                 Dim newVolume As Double = Val(hdr.Substring(20, 8))
                 RaiseEvent Command(CommandTypes.cmVolume, Me.toArr(newVolume), Nothing)
             Else
@@ -229,7 +228,7 @@ Public Class AirPlayProcessor
 
         Dim ci As New System.Globalization.CultureInfo("en-US")
 
-        l.Insert(0, "HTTP/1.1 " & pi.ToString & " " & pd)
+        l.Insert(0, "HTTP/1.1 " & statusCode.ToString & " " & statusText)
         l.Insert(1, "Date: " & Date.UtcNow.ToString("ddd, dd MMM yyyy HH:mm:ss G\MT", ci))
         l.Add("Content-Length: " & retContent.Length.ToString)
         Return l
@@ -354,7 +353,7 @@ Public Class AirPlayServer
             mTcpListener = New TcpListener(mServerAddress, mPort)
             mTcpListener.Start()
             mPort = CType(mTcpListener.LocalEndpoint, System.Net.IPEndPoint).Port
-            Dim thrdTmr As Object = New Thread(AddressOf mTimer)
+            Dim thrdTmr As Object = New Thread(AddressOf PruneFinishedProcessors)
             With thrdTmr
                 .Name = "AirPlayServer_Timer"
                 .IsBackground = True
@@ -390,22 +389,22 @@ Public Class AirPlayServer
         Dim args(0) As Object
 
         For Each d As LineEventHandler In evnt.GetInvocationList()
-            Dim cnt As Control = Nothing
-            Dim bvk As Boolean = False
+            Dim ctl As Control = Nothing
+            Dim mustInvoke As Boolean = False
             Try
-                cnt = CType(d.Target, Control)
-                If cnt Is Nothing Then
-                    bvk = False
+                ctl = CType(d.Target, Control)
+                If ctl Is Nothing Then
+                    mustInvoke = False
                     Exit Try
                 End If
-                bvk = cnt.InvokeRequired
+                mustInvoke = ctl.InvokeRequired
             Catch ex As Exception
-                bvk = False
+                mustInvoke = False
             End Try
-            If bvk = True And Not cnt Is Nothing Then
+            If mustInvoke = True And Not ctl Is Nothing Then
                 'part of a form
                 args(0) = line
-                cnt.Invoke(d, args)
+                ctl.Invoke(d, args)
             Else
                 'part of a service
                 d(line)
@@ -421,22 +420,22 @@ Public Class AirPlayServer
         Dim args(0) As Object
 
         For Each d As LineEventHandler In evnt.GetInvocationList()
-            Dim cnt As Control = Nothing
-            Dim bvk As Boolean = False
+            Dim ctl As Control = Nothing
+            Dim mustInvoke As Boolean = False
             Try
-                cnt = CType(d.Target, Control)
-                If cnt Is Nothing Then
-                    bvk = False
+                ctl = CType(d.Target, Control)
+                If ctl Is Nothing Then
+                    mustInvoke = False
                     Exit Try
                 End If
-                bvk = cnt.InvokeRequired
+                mustInvoke = ctl.InvokeRequired
             Catch ex As Exception
-                bvk = False
+                mustInvoke = False
             End Try
-            If bvk = True And Not cnt Is Nothing Then
+            If mustInvoke = True And Not ctl Is Nothing Then
                 'part of a form
                 args(0) = line
-                cnt.Invoke(d, args)
+                ctl.Invoke(d, args)
             Else
                 'part of a service
                 d(line)
@@ -454,24 +453,24 @@ Public Class AirPlayServer
         Dim args(2) As Object
 
         For Each d As CommandEventHandler In evnt.GetInvocationList()
-            Dim cnt As Control = Nothing
-            Dim bvk As Boolean = False
+            Dim ctl As Control = Nothing
+            Dim mustInvoke As Boolean = False
             Try
-                cnt = CType(d.Target, Control)
-                If cnt Is Nothing Then
-                    bvk = False
+                ctl = CType(d.Target, Control)
+                If ctl Is Nothing Then
+                    mustInvoke = False
                     Exit Try
                 End If
-                bvk = cnt.InvokeRequired
+                mustInvoke = ctl.InvokeRequired
             Catch ex As Exception
-                bvk = False
+                mustInvoke = False
             End Try
-            If bvk = True And Not cnt Is Nothing Then
+            If mustInvoke = True And Not ctl Is Nothing Then
                 'part of a form
                 args(0) = cmdType
                 args(1) = inArgs
                 args(2) = retArgs
-                cnt.Invoke(d, args)
+                ctl.Invoke(d, args)
                 retArgs = args(2)
             Else
                 'part of a service
@@ -502,29 +501,29 @@ Public Class AirPlayServer
 
     Public ReadOnly Property RemoteIPAddress() As IPAddress
         Get
-            Dim dblrt As IPAddress = Nothing
+            Dim ret As IPAddress = Nothing
             SyncLock mProcCache
                 If mProcCache.Count = 0 Then
                 Else
-                    dblrt = mProcCache(mProcCache.Count - 1).RemoteIPAddress
+                    ret = mProcCache(mProcCache.Count - 1).RemoteIPAddress
                 End If
             End SyncLock
-            Return dblrt
+            Return ret
         End Get
     End Property
 
-    Private Sub mTimer()
+    Private Sub PruneFinishedProcessors()
         Try
-            Dim li As New List(Of AirPlayProcessor)
+            Dim finished As New List(Of AirPlayProcessor)
             While (True)
-                li.Clear()
+                finished.Clear()
                 SyncLock mProcCache
                     For Each x As AirPlayProcessor In mProcCache
                         If x.HasFinished Then
-                            li.Add(x)
+                            finished.Add(x)
                         End If
                     Next
-                    For Each x As AirPlayProcessor In li
+                    For Each x As AirPlayProcessor In finished
                         mProcCache.Remove(x)
                     Next
                 End SyncLock
