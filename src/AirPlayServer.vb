@@ -114,10 +114,6 @@ Public Class AirPlayProcessor
                             RaiseEvent SentLine(retContent)
                         End If
                     End If
-                Else
-                    If Not mQuitRequested Then
-                        Dim yt As String = "1"
-                    End If
                 End If
             End While
         Catch ex As Exception
@@ -219,8 +215,6 @@ Public Class AirPlayProcessor
                 statusText = "OK"
                 Dim newVolume As Double = Val(hdr.Substring(20, 8))
                 RaiseEvent Command(CommandTypes.cmVolume, Me.toArr(newVolume), Nothing)
-            Else
-                Dim yt As String = "1"
             End If
 
         Else
@@ -353,7 +347,7 @@ Public Class AirPlayServer
             mTcpListener = New TcpListener(mServerAddress, mPort)
             mTcpListener.Start()
             mPort = CType(mTcpListener.LocalEndpoint, System.Net.IPEndPoint).Port
-            Dim thrdTmr As Object = New Thread(AddressOf PruneFinishedProcessors)
+            Dim thrdTmr As Thread = New Thread(AddressOf PruneFinishedProcessors)
             With thrdTmr
                 .Name = "AirPlayServer_Timer"
                 .IsBackground = True
@@ -559,7 +553,7 @@ Public Class AirPlayServer
             End While
         Catch sockex As System.Net.Sockets.SocketException
             Select Case sockex.ErrorCode
-                Case 10004 'WSACancelBlockingCall
+                Case SocketError.Interrupted 'WSACancelBlockingCall
                     ' designed to blow through pending block socket.Accept.  Do nothing.
                 Case Else
                     'crash and burn
