@@ -412,7 +412,7 @@ Public Class frmMain
 
     Private Sub AboutToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles AboutToolStripMenuItem.Click
         Dim a As New AboutBox1
-        a.PortNumer = m_port
+        a.PortNumber = m_port
         a.ShowDialog()
     End Sub
 
