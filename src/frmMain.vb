@@ -95,13 +95,11 @@ Public Class frmMain
 
 
             ' Starts at 7000 and tries 7001, 7002 and so on until Start returns True.
-            Dim cntr As Integer = 0
             Dim success As Boolean = False
             Do
                 m_APServer.Port = m_port
                 success = m_APServer.Start()
                 If Not success Then
-                    cntr += 1
                     m_port += 1
                 End If
             Loop Until success
@@ -113,10 +111,10 @@ Public Class frmMain
 
             errMessage = "Cannot advertise AirPlay service with Bonjour."
 
-            Dim s As Bonjour.TXTRecord = Nothing
+            Dim record As Bonjour.TXTRecord = Nothing
             ' Advertises "_airplay._tcp" under the lower-cased machine name, on the port the
             ' server really listens on.
-            Me.m_registrar = Me.m_service.Register(Nothing, 0, "" & Environment.MachineName.ToLower, "_airplay._tcp", Nothing, Nothing, m_port, s, MyEventManager)
+            Me.m_registrar = Me.m_service.Register(Nothing, 0, Environment.MachineName.ToLower, "_airplay._tcp", Nothing, Nothing, m_port, record, MyEventManager)
 
             errMessage = "Cannot create QuickTime player." & _
                 ControlChars.NewLine & "Please install the latest version of QuickTime."
@@ -325,7 +323,7 @@ Public Class frmMain
                 ' p is a position in seconds.
                 Dim p As Double = args(0)
 
-                tslStatus.Text = "scrubbing to location " & (New Date(599266080000000000).AddSeconds(p).ToString("mm:ss"))
+                tslStatus.Text = "scrubbing to location " & (#1/1/1900#.AddSeconds(p).ToString("mm:ss"))
 
                 mLastPosition = p
 
@@ -437,7 +435,7 @@ Public Class frmMain
 
 
             With AxQTControl1.Movie.NaturalRect
-                Dim ratio As Double = .right / AxQTControl1.Movie.NaturalRect.bottom
+                Dim ratio As Double = .right / .bottom
                 Dim parentRatio As Double = Panel2.Width / (Panel2.Height - ioff)
 
                 Dim h As Integer
